@@ -132,6 +132,8 @@ Public Class Statistics
                 w = nx + 0.5
                 output += 1 / w * Math.Exp(-w * w / 9) * Math.Sin(pdf / 3 * w * z)
             Next
+            ' The Fourier sum is pi * (N(z) - 1/2).
+            output = 0.5 + output / Math.PI
         End If
         Return output
     End Function

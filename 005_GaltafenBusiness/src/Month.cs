@@ -1,0 +1,21 @@
+namespace Galtafen.Business
+{
+    /// <summary>
+    /// Months of the year, numbered as DateTime.Month numbers them.
+    /// </summary>
+    public enum Month
+    {
+        January = 1,
+        February,
+        March,
+        April,
+        May,
+        June,
+        July,
+        August,
+        September,
+        October,
+        November,
+        December
+    }
+}
