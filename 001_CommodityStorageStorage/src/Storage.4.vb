@@ -214,7 +214,7 @@ Partial Public Class Storage
     Private Sub monthindexes(ByVal dataset)
         Dim Index1, Index2, year As Integer
         Dim i As Integer
-        Dim Forwards() As Object
+        Dim Forwards() As Double
         Dim count As Integer
 
         count = 0
@@ -277,7 +277,7 @@ Partial Public Class Storage
             If traj > 0 And traj <= m_trajectories And FieldName(3) <= simcal.lastdate Then
                 ' The row's day offset from simcal.firstdate is the trajectory index, which
                 ' requires one calendar entry per day starting at firstdate.
-                index5 = CInt(DateDiff(DateInterval.Day, simcal.firstdate, FieldName(3)))
+                index5 = CInt(DateDiff(DateInterval.Day, simcal.firstdate, CDate(FieldName(3))))
                 j = Array.IndexOf(m_trajectory(index5).trajectory.name, FieldName(2))
                 ' IndexOf returns -1 when the name is missing, and slot 0 of the names is never
                 ' filled, so only positive indexes are real curve points.

@@ -4,21 +4,21 @@
 ''' </summary>
 Public Class Statistics
     ' A colleciton of functions to perform simple statistical analysis
-    Public Function max(ByRef x() As Double) As Double
+    Public Shared Function max(ByRef x() As Double) As Double
         Dim I As Integer
         max = x(1)
         For I = 2 To x.GetUpperBound(0)
             max = System.Math.Max(max, x(I))
         Next I
     End Function
-    Public Function min(ByRef x() As Double) As Double
+    Public Shared Function min(ByRef x() As Double) As Double
         Dim I As Integer
         min = x(1)
         For I = 2 To x.GetUpperBound(0)
             min = System.Math.Min(min, x(I))
         Next I
     End Function
-    Public Function average(ByRef x() As Double) As Double
+    Public Shared Function average(ByRef x() As Double) As Double
         Dim I As Integer, temp As Double
         average = 0.0#
         If IsNothing(x) = False Then
@@ -46,7 +46,7 @@ Public Class Statistics
             End If
         End If
     End Function
-    Public Function variances(ByRef x() As Double, ByRef avg As Double) As Double
+    Public Shared Function variances(ByRef x() As Double, ByRef avg As Double) As Double
         Dim I As Integer, temp As Double
         variances = 0.0#
         temp = 0.0#
@@ -79,7 +79,7 @@ Public Class Statistics
             End If
         End If
     End Function
-    Public Function STDDEVS(ByRef x() As Double, ByRef avg As Double) As Double
+    Public Shared Function STDDEVS(ByRef x() As Double, ByRef avg As Double) As Double
         STDDEVS = 0.0#
         If IsNothing(x) = False Then
             If x.Length > 1 Then
@@ -192,7 +192,7 @@ Public Class Statistics
         Dim i As Integer
         Dim yy(N) As Double
         Array.Copy(Y, yy, Y.Length)
-        Array.Sort(yy)
+        Array.Sort(yy, 1, N)
         Risk.M(0) = average(yy)
         For i = 2 To N
             Risk.M(1) = Risk.M(1) + (i - 1) * yy(i)

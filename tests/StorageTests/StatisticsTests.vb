@@ -50,3 +50,16 @@ Public Class StatisticsTests
         Assert.Equal(3.090232, stats.inverseNormal(0.999), 5)
     End Sub
 End Class
+
+Public Class Tau3Tests
+    <Fact>
+    Public Sub Tau3RanksOnlyTheSeries()
+        ' Slot 0 is left at 0, above the series' smallest value -3.
+        Dim y() As Double = {0, 5, -3, 2}
+        Dim risk As Object = New CommodityStorage.Storage.Storage.RiskAdjStruct With {.M = New Double(2) {}, .L = New Double(3) {}}
+        Assert.Equal(-0.25, New Statistics.Statistics.Statistics().Tau3(y, risk), 12)
+        Assert.Equal(-0.25, CDbl(risk.Tau3), 12)
+        Assert.Equal(4.0 / 3, CDbl(risk.M(0)), 12)
+        Assert.Equal(8.0 / 3, CDbl(risk.L(2)), 12)
+    End Sub
+End Class
