@@ -28,6 +28,9 @@ Namespace lpsolve51COM
         Public Function make_lp(ByVal rows As Integer, ByVal columns As Integer) As Integer
             Dim lp As IntPtr = Native.make_lp(rows, columns)
             If lp = IntPtr.Zero Then Return 0
+            ' This build starts at verbosity NORMAL and reports every solve on the console; the
+            ' documented default, NEUTRAL, prints nothing.
+            Native.set_verbose(lp, 0)
             lastHandle += 1
             lps(lastHandle) = lp
             Return lastHandle
@@ -131,6 +134,8 @@ Namespace lpsolve51COM
             Public Const LIBNAME As String = "lpsolve55"
             <DllImport(LIBNAME)> Public Shared Function make_lp(ByVal rows As Integer, ByVal columns As Integer) As IntPtr
             End Function
+            <DllImport(LIBNAME)> Public Shared Sub set_verbose(ByVal lp As IntPtr, ByVal verbose As Integer)
+            End Sub
             <DllImport(LIBNAME)> Public Shared Sub delete_lp(ByVal lp As IntPtr)
             End Sub
             <DllImport(LIBNAME)> Public Shared Function set_add_rowmode(ByVal lp As IntPtr, <MarshalAs(UnmanagedType.U1)> ByVal turnon As Boolean) As <MarshalAs(UnmanagedType.U1)> Boolean

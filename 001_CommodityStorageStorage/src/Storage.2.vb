@@ -93,9 +93,9 @@ Partial Public Class Storage
             storage_static.emtbymarflag = static_parameters.range("emtbymarflag").value
             storage_static.fullbynovflag = static_parameters.range("fullbynovflag").value
             storage_static.dataloc = static_parameters.range("dataloc").value
-            ' The trailing backslash lets file names be appended straight onto dataloc.
-            If Not storage_static.dataloc.EndsWith("\") Then
-                storage_static.dataloc = storage_static.dataloc & "\"
+            ' The trailing separator lets file names be appended straight onto dataloc.
+            If Not storage_static.dataloc.EndsWith(IO.Path.DirectorySeparatorChar) Then
+                storage_static.dataloc = storage_static.dataloc & IO.Path.DirectorySeparatorChar
             End If
 
             storage_static.simvalue = static_parameters.range("simvalue").value

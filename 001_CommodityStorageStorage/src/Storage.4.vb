@@ -31,14 +31,14 @@ Partial Public Class Storage
         ReDim m_value.s_profit(trajectories, simcal.m_simcal.GetUpperBound(0))
         ReDim m_value.s_extrinsic.TotalProfit(trajectories)
 
-        ' One flagged constraint row always exists, plus one for each seasonal fill or empty flag
-        ' that is set, giving 1 to 3 rows.
+        ' One flagged constraint row always exists, plus one per year boundary for each seasonal
+        ' fill or empty flag that is set, as maxconstraints counts them.
         ctrdim = 1
         If storage_static.fullbynovflag = True Then
-            ctrdim = ctrdim + 1
+            ctrdim = ctrdim + yeardim - 1
         End If
         If storage_static.emtbymarflag = True Then
-            ctrdim = ctrdim + 1
+            ctrdim = ctrdim + yeardim - 1
         End If
 
         For i = 0 To m_trajectory.GetUpperBound(0)
