@@ -37,6 +37,7 @@ public class CalendarTests
     [InlineData("Warsaw", "2026-04-03", true)]    // Good Friday is worked
     [InlineData("Warsaw", "2027-05-03", false)]
     [InlineData("Warsaw", "2026-11-11", false)]
+    [InlineData("Warsaw", "2026-10-23", true)]    // no holiday on 23 October
     [InlineData("Wellington", "2022-01-03", false)] // New Year's Day on a Saturday, moved
     [InlineData("Wellington", "2022-01-04", false)]
     [InlineData("Wellington", "2026-01-19", false)] // Anniversary Day

@@ -84,8 +84,6 @@ namespace Galtafen.Business.Calendars
                 // Assumption of the Blessed Virgin Mary (Polish Army Day)
                 ((d == 15) && (m == Month.August))
                 ||
-                ((d == 23) && (m == Month.October))
-                ||
                 // All Saints Day
                 ((d == 1) && (m == Month.November))
                 ||
