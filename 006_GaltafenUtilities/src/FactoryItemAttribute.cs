@@ -51,11 +51,12 @@ public sealed class FactoryItemAttribute : Attribute
 
     public static ICollection GetSublassesOf(Type baseClass)
     {
-        // Only public types of this same assembly are scanned. Abstract classes and subclasses
-        // that lack their own attribute are left out, because the lookup does not inherit.
+        // Only public types of the base class's own assembly are scanned. Abstract classes and
+        // subclasses that lack their own attribute are left out, because the lookup does not
+        // inherit.
         ArrayList sublasses = new ArrayList();
 
-        Assembly assembly = Assembly.GetExecutingAssembly();
+        Assembly assembly = baseClass.Assembly;
 
         foreach (Type exportedType in assembly.GetExportedTypes())
         {

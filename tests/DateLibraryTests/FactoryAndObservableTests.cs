@@ -19,7 +19,14 @@ public class FactoryAndObservableTests
         Assert.Same(TARGET.Instance, calendars["EUR"]);
         Assert.Same(Zurich.Instance, calendars["zur"]);
         Assert.Equal(8, calendars.Count);
+        // A base class of another assembly is looked up in its own.
+        Assert.IsType<Square>(FactoryItemAttribute.GetItems(typeof(Shape))["square"]);
     }
+
+    public abstract class Shape { }
+
+    [FactoryItem("square")]
+    public class Square : Shape { }
 
     class Source : Observable
     {
