@@ -250,10 +250,10 @@ Public Class CurveClass
             End Select
 
 
-            ' A contract in the month that seasonset returns for type (4 for NG, 1 for UL, HU, LSD
-            ' and HO) opens a new season number. Other rows after the first carry the previous
-            ' number.
-            If (DateAndTime.Month(marketcurve.curves.ContractDate(x1)) = seasonset(type) And Not LCase(marketcurve.curves.name(x1)) Like "[spot balmo]") Then
+            ' A monthly contract in the month that seasonset returns for type (4 for NG, 1 for UL,
+            ' HU, LSD and HO) opens a new season number. Other rows after the first carry the
+            ' previous number.
+            If (DateAndTime.Month(marketcurve.curves.ContractDate(x1)) = seasonset(type) And LCase(marketcurve.curves.name(x1)) <> "spot" And LCase(marketcurve.curves.name(x1)) <> "balmo") Then
                 marketcurve.curves.seasonnumber(x1) = marketcurve.curves.seasonnumber(x1 - 1) + 1
                 marketcurve.curves.seasoncounter(x1) = 0
             ElseIf x1 <> 1 Then
@@ -261,7 +261,8 @@ Public Class CurveClass
             End If
 
 
-            marketcurve.curves.seasoncounter(x1) = marketcurve.curves.seasoncounter(x1 - 1) + 1
+            ' The counter starts at 0 on a season's first row and counts on within the season.
+            If marketcurve.curves.seasonnumber(x1) = marketcurve.curves.seasonnumber(x1 - 1) Then marketcurve.curves.seasoncounter(x1) = marketcurve.curves.seasoncounter(x1 - 1) + 1
             '''season changes.
             marketcurve.curves.season(x1) = season(DateAndTime.Month(marketcurve.curves.ContractDate(x1)), Me.m_CommodityType)
 

@@ -197,6 +197,20 @@ Public Class StorageRunTests
     End Sub
 
     <Fact>
+    Public Sub MonthlyContractsOpenTheSeasonsAndRestartTheirCounters()
+        ' Spot and balmo fall in April, the month that opens an NG season, as does the third row.
+        book.Worksheets("Financial Arrays").Cells(2, 1).Value = #4/16/2026#
+        book.Worksheets("Financial Arrays").Cells(3, 1).Value = #4/17/2026#
+        Dim dynamic As New CommodityStorage.Storage.Storage.dynamic_vars
+        dynamic.dates.transactiondate = #4/15/2026#
+        dynamic.dates.StartDate = #4/15/2026#
+        Dim curve As New CurveClass.CurveClass With {.commodityType = "NG"}
+        curve.marketbuild(book, dynamic, "NG")
+        Assert.Equal(New Long() {0, 1, 1, 2, 2, 2, 2}, curve.marketcurve.curves.seasonnumber)
+        Assert.Equal(New Long() {0, 0, 1, 0, 1, 2, 3}, curve.marketcurve.curves.seasoncounter)
+    End Sub
+
+    <Fact>
     Public Sub OilSeasonsMatchTheCurve()
         ExtendCurve()
         Dim dynamic As New CommodityStorage.Storage.Storage.dynamic_vars
