@@ -287,9 +287,11 @@ Partial Public Class Storage
                         area = rr.range(sheetname)
                         area.offset(8, ii - 1).value = System.Math.Round(STDDEVS(m_volumesummary(ii).sold, t), 2)
                         area = rr.range(sheetname)
-                        area.offset(9, ii - 1).value = System.Math.Round(max(m_volumesummary(ii).sold), 2)
+                        ' Sold figures are written negated like bought ones, so the Max row
+                        ' takes the negated minimum.
+                        area.offset(9, ii - 1).value = -System.Math.Round(min(m_volumesummary(ii).sold), 2)
                         area = rr.range(sheetname)
-                        area.offset(10, ii - 1).value = System.Math.Round(min(m_volumesummary(ii).sold), 2)
+                        area.offset(10, ii - 1).value = -System.Math.Round(max(m_volumesummary(ii).sold), 2)
                         t = average(m_volumesummary(ii).delivered)
                         area = rr.range(sheetname)
                         area.offset(11, ii - 1).value = System.Math.Round(t, 2)

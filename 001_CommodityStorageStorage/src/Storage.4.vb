@@ -223,6 +223,7 @@ Partial Public Class Storage
         For Index1 = 3 To storage_dynamic.CurveSize
             For i = 1 To m_trajectories
                 count = 0
+                ReDim Forwards(0)
                 For Index2 = 1 To dataset.getupperbound(1)
                     ' Only positive forwards observed on or after the contract's expiration are
                     ' averaged into the trajectory's first-day index price.
@@ -252,44 +253,47 @@ Partial Public Class Storage
         'Open text file for input
         fileHandle = FreeFile()
         FileOpen(fileHandle, connectString, OpenMode.Input)
+        Try
 
-        'first row as FieldNames
-        For CurCol = 1 To 5
-            ' The header row of five fields is read and discarded.
-            Input(fileHandle, FieldName(CurCol))
-        Next
-
-        traj = 0
-        ' The loop also ends after reading a row whose trajectory number exceeds m_trajectories,
-        ' so rows must be sorted by trajectory.
-        While Not EOF(fileHandle) And traj <= m_trajectories
-            'read in subsequent data lines
+            'first row as FieldNames
             For CurCol = 1 To 5
-                If Not EOF(fileHandle) Then
-                    Input(fileHandle, FieldName(CurCol))
-                End If
+                ' The header row of five fields is read and discarded.
+                Input(fileHandle, FieldName(CurCol))
             Next
-            ' The columns are trajectory number, curve point name, date, a field used only in the
-            ' log, and price. Val yields 0 for non-numeric text, so such rows are skipped.
-            traj = CInt(Val(FieldName(1)))
-            statusandlogging("statusbar", model, "Loading SimulationData for trajectory:" & traj.ToString, Nothing, Nothing)
 
-            If traj > 0 And traj <= m_trajectories And FieldName(3) <= simcal.lastdate Then
-                ' The row's day offset from simcal.firstdate is the trajectory index, which
-                ' requires one calendar entry per day starting at firstdate.
-                index5 = CInt(DateDiff(DateInterval.Day, simcal.firstdate, CDate(FieldName(3))))
-                j = Array.IndexOf(m_trajectory(index5).trajectory.name, FieldName(2))
-                ' IndexOf returns -1 when the name is missing, and slot 0 of the names is never
-                ' filled, so only positive indexes are real curve points.
-                If j > 0 Then
-                    m_trajectory(index5).simprices(traj).Forward(j) = Convert.ToDouble(FieldName(5))
-                Else
-                    If printflag.Debug = True Or printflag.Log = True Then statusandlogging("message", log, " Sim price not found " & m_trajectory(index5).transactiondate.ToShortDateString & " for contractedate " & j.ToString & " " & FieldName(4).ToString, Nothing, Nothing)
+            traj = 0
+            ' The loop also ends after reading a row whose trajectory number exceeds m_trajectories,
+            ' so rows must be sorted by trajectory.
+            While Not EOF(fileHandle) And traj <= m_trajectories
+                'read in subsequent data lines
+                For CurCol = 1 To 5
+                    If Not EOF(fileHandle) Then
+                        Input(fileHandle, FieldName(CurCol))
+                    End If
+                Next
+                ' The columns are trajectory number, curve point name, date, a field used only in the
+                ' log, and price. Val yields 0 for non-numeric text, so such rows are skipped.
+                traj = CInt(Val(FieldName(1)))
+                statusandlogging("statusbar", model, "Loading SimulationData for trajectory:" & traj.ToString, Nothing, Nothing)
+
+                If traj > 0 AndAlso traj <= m_trajectories AndAlso FieldName(3) <= simcal.lastdate Then
+                    ' The row's day offset from simcal.firstdate is the trajectory index, which
+                    ' requires one calendar entry per day starting at firstdate.
+                    index5 = CInt(DateDiff(DateInterval.Day, simcal.firstdate, CDate(FieldName(3))))
+                    j = Array.IndexOf(m_trajectory(index5).trajectory.name, FieldName(2))
+                    ' IndexOf returns -1 when the name is missing, and slot 0 of the names is never
+                    ' filled, so only positive indexes are real curve points.
+                    If j > 0 Then
+                        m_trajectory(index5).simprices(traj).Forward(j) = Convert.ToDouble(FieldName(5))
+                    Else
+                        If printflag.Debug = True Or printflag.Log = True Then statusandlogging("message", log, " Sim price not found " & m_trajectory(index5).transactiondate.ToShortDateString & " for contractedate " & j.ToString & " " & FieldName(4).ToString, Nothing, Nothing)
+                    End If
                 End If
-            End If
-        End While
+            End While
 
-        FileClose(fileHandle)
+        Finally
+            FileClose(fileHandle)
+        End Try
         fileHandle = 0
     End Sub
     ''' <summary>

@@ -100,11 +100,12 @@ Partial Public Class Storage
                                     ' trajectory discount factor is applied on top.
                                     m_value.s_profit(row, col).marginalExpenses += m_position(t).positions(k).Intrinsic(i) * bidprice * storage_static.contractsize * m_trajectory(t).discountfactor
                                     m_value.s_profit(row, col).Costs += m_position(t).positions(k).Intrinsic(i) * (storage_static.Storagecosts.Injection_tariff + bidprice * storage_static.Storagecosts.injection_fuel) * storage_static.contractsize * m_trajectory(t).discountfactor
-                                    ' This is a signed comparison, so the lower of the position
-                                    ' and gaddaily sets the injection charge taken off
-                                    ' marginalExpenses. Subtracting a negative volume raises
+                                    ' On a withdrawal day (negative gaddaily) the volume with the
+                                    ' smaller magnitude sets the injection charge taken off
+                                    ' marginalExpenses, as on the withdrawal side; otherwise the
+                                    ' position does. Subtracting a negative volume raises
                                     ' marginalExpenses.
-                                    If m_position(t).positions(k).Intrinsic(i) >= m_trajectory(t).dailyvolumes(k).gaddaily Then
+                                    If Math.Abs(m_position(t).positions(k).Intrinsic(i)) >= Math.Abs(m_trajectory(t).dailyvolumes(k).gaddaily) And m_trajectory(t).dailyvolumes(k).gaddaily < 0 Then
                                         ' Manage the case of  gas  withdrawal and buy + transport it costs in the reverse order
                                         m_value.s_profit(row, col).marginalExpenses -= m_trajectory(t).dailyvolumes(k).gaddaily * (storage_static.Storagecosts.Injection_tariff + bidprice * storage_static.Storagecosts.injection_fuel) * storage_static.contractsize * m_trajectory(t).discountfactor
                                     Else
@@ -175,10 +176,10 @@ Partial Public Class Storage
                         End If
                     End If
                 Next i
-                ' Costs is added here, whereas the intrinsic sum subtracts it. Every accumulator
+                ' Costs is subtracted here as in the intrinsic sum. Every accumulator
                 ' uses +=, so s_profit and TotalProfit must be zero on entry. A second call
                 ' without a reset doubles them.
-                m_value.s_profit(row, col).marginalProfit = (m_value.s_profit(row, col).marginalRevenue + m_value.s_profit(row, col).marginalExpenses + m_value.s_profit(row, col).Costs)
+                m_value.s_profit(row, col).marginalProfit = (m_value.s_profit(row, col).marginalRevenue + m_value.s_profit(row, col).marginalExpenses - m_value.s_profit(row, col).Costs)
                 'warning: set to row (and not k) in case we ever support trajectory 0.
                 m_value.s_extrinsic.TotalProfit(row) += m_value.s_profit(row, col).marginalProfit
 

@@ -65,9 +65,10 @@ Partial Public Class Storage
                         ' Upper entries are also dropped at or above PriceUpperBND, not only
                         ' at solver infinity.
                         If m_trajectory(C).ssr(i).upper(a) > -1.0E+30 And m_trajectory(C).ssr(i).upper(a) < LPsolveinf And m_trajectory(C).ssr(i).upper(a) < PriceUpperBND Then
-                            m_trajectory(C).ssr(i).upper(a) = (((m_trajectory(C).ssr(i).upper(a) / storage_static.contractsize) - storage_static.Storagecosts.Injection_tariff) / (1 + storage_static.Storagecosts.withdrawal_fuel))
+                            m_trajectory(C).ssr(i).upper(a) = (((m_trajectory(C).ssr(i).upper(a) / storage_static.contractsize) - storage_static.Storagecosts.Withdrawal_tariff) / (1 + storage_static.Storagecosts.withdrawal_fuel))
                             ' The sell bound adds half the spread where the buy bound
-                            ' subtracts it, and it divides by the withdrawal fuel rate.
+                            ' subtracts it, and it takes off the withdrawal tariff and
+                            ' divides by the withdrawal fuel rate.
                             m_trajectory(C).ssr(i).upper(a) = (m_trajectory(C).ssr(i).upper(a) / m_trajectory(C).trajectory.discountfactor(tn)) + ((m_trajectory(C).trajectory.bidask(tn)) / 2)
                         Else
                             m_trajectory(C).ssr(i).upper(a) = Math.Sign(m_trajectory(C).ssr(i).upper(a)) * Double.PositiveInfinity

@@ -392,7 +392,9 @@ Partial Public Class Storage
             Throw New Exception("LP Optimizer returned NULL object, check inputs " + lpresult.ToString + "trajectory:" & traj.ToString & " Day:" & dayctr.ToString)
         ElseIf lpresult <> 0 Then
             If printflag.Debug Or printflag.Log Then statusandlogging("message", log, "LP Optimizer returned error in optimization, check inputs" + lpresult.ToString, Nothing, Nothing)
-            Throw New Exception("LP Optimizer returned error in optimization, check inputs " + lpsolve.get_statustext(lp1, lpresult))
+            readsource = lpsolve.get_statustext(lp1, lpresult)
+            lpsolve.delete_lp(lp1)
+            Throw New Exception("LP Optimizer returned error in optimization, check inputs " + readsource)
         End If
         'Parse the solution%
         'Note: the m_ structure is initialized
@@ -413,6 +415,8 @@ Partial Public Class Storage
         If readsource <> "True" Then
             If printflag.Debug Or printflag.Log Then statusandlogging("message", log, "LP Optimizer errored returning results", Nothing, Nothing)
             readsource = ""
+            lpsolve.delete_lp(lp1)
+            Throw New Exception("LP Optimizer errored returning results trajectory:" & traj.ToString & " Day:" & dayctr.ToString)
         End If
         lpsolve.get_constraints(lp1, m_trajectory(dayctr).ssr(traj).cons_results(1))
 

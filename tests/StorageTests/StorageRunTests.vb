@@ -79,9 +79,34 @@ Public Class StorageRunTests
         Assert.Equal(expected, CDbl(saved.Worksheets("Value Output").Range("INTRINSICMEAN").Value), 6)
     End Sub
 
+    ''' <summary>Sets one curve point's simulated price on the given dates of a trajectory.</summary>
+    Private Sub SetSimPrice(ByVal trajectory As String, ByVal point As String, ByVal dates As String(), ByVal price As String)
+        Dim lines = File.ReadAllLines(data & "simprices.csv").Select(Function(l) l.Split(","c)).
+            Select(Function(f) If(f(0) = trajectory And f(1) = point And dates.Contains(f(2)), String.Join(",", f.Take(4)) & "," & price, String.Join(",", f)))
+        File.WriteAllText(data & "simprices.csv", String.Join(vbCrLf, lines) & vbCrLf)
+    End Sub
+
+    ''' <summary>The Delta Price Bounds cells of every trading day, both sides.</summary>
+    Private Function PriceBounds() As List(Of Object)
+        Dim sheet = book.Worksheets("Delta Price Bounds")
+        Dim cells As New List(Of Object)
+        Dim r As Integer = 3
+        While sheet.Cells(r, 2).Value IsNot Nothing
+            cells.AddRange(Enumerable.Range(3, 12).Select(Function(c) sheet.Cells(r, c).Value))
+            r += 1
+        End While
+        Return cells
+    End Function
+
     <Fact>
     Public Sub StochasticRunSummarisesTheTrajectories()
+        Cell("Main", "Profits").Value = True
         storage.Main(book)
+        ' Each path's value is its days' revenue plus expenses less costs, as for the intrinsic.
+        Dim days = File.ReadLines(data & "dumpvalue.csv").Skip(1).Select(Function(l) l.Split(","c)).Where(Function(f) f(1) <> "0")
+        Dim paths = days.GroupBy(Function(f) f(1)).Select(Function(g) g.Sum(Function(f) CDbl(f(4)) + CDbl(f(5)) - CDbl(f(6))))
+        Assert.Equal(2, paths.Count())
+        Assert.Equal(paths.Average(), Value("EXTRINSICMEAN"), 6)
         Assert.Equal(Value("EXTRINSICMEAN") + Value("INTRINSICMEAN"), Value("TotalValueMEAN"), 6)
         Assert.InRange(Value("EXTRINSICMEAN"), Value("EXTRINSICMIN"), Value("EXTRINSICMAX"))
         Assert.InRange(Value("TotalValueMEAN"), Value("TotalValueMIN"), Value("TotalValueMAX"))
@@ -108,6 +133,46 @@ Public Class StorageRunTests
         Assert.Equal(months, Column("Data Output", 2, 7).Take(5))
         Assert.Equal(months, Column("Data Output Combined", 1, 7))
         Assert.Equal("Average Sold", CStr(book.Worksheets("Data Output").Range("volumetitlefin").Offset(12, -1).Value))
+    End Sub
+
+    <Fact>
+    Public Sub PhysicalOutputShowsEveryFigureWithOneSign()
+        ' Path 1 sells spot on two June days at 9.
+        SetSimPrice("1", "SPOT", {"2026-06-10", "2026-06-11"}, "9.0")
+        storage.Main(book)
+        Dim title = book.Worksheets("Physical Output").Range("volumetitle")
+        For month As Integer = 0 To 4
+            For Each block In {1, 6, 11, 16}
+                Dim average = CDbl(title.Offset(block, month).Value)
+                Assert.InRange(average, CDbl(title.Offset(block + 4, month).Value), CDbl(title.Offset(block + 3, month).Value))
+            Next
+        Next
+        Assert.Equal(-2.5, CDbl(title.Offset(6, 3).Value))
+    End Sub
+
+    <Fact>
+    Public Sub PriceBoundsFollowTheCostsThatPriceTheLp()
+        ' Without discounting, a spread 0.02 wider with the injection tariff 1.01 * 0.01 lower and
+        ' the withdrawal tariff as much higher (fuel 0.01 each way) leaves every LP as it was, so
+        ' every bound in price terms stays too.
+        For r As Integer = 2 To 7
+            book.Worksheets("Financial Arrays").Cells(r, 7).Value = 0
+        Next
+        storage.Main(book)
+        Dim before = PriceBounds()
+        For r As Integer = 2 To 7
+            book.Worksheets("Financial Arrays").Cells(r, 9).Value = 0.04
+        Next
+        Cell("static parameters", "Injection_tariff").Value = 0.0099
+        Cell("static parameters", "Withdrawal_tariff").Value = 0.0301
+        Dim again As New CommodityStorage.Storage.Storage
+        again.Main(book)
+        Dim after = PriceBounds()
+        Assert.Equal(before.Count, after.Count)
+        Assert.Contains(before.Skip(6).Take(6), Function(v) TypeOf v Is Double)
+        For i As Integer = 0 To before.Count - 1
+            If TypeOf before(i) Is Double Then Assert.Equal(CDbl(before(i)), CDbl(after(i)), 6) Else Assert.Equal(before(i), after(i))
+        Next
     End Sub
 
     <Fact>
@@ -154,6 +219,7 @@ Public Class StorageRunTests
     Public Sub SimulatedPriceForAnUnknownCurvePointIsLoggedAndSkipped()
         Dim lines = File.ReadAllLines(data & "simprices.csv").ToList()
         lines.Insert(1, "1,Aug2099,2026-03-17,stray,3.1")
+        lines.Insert(2, "no,trajectory,here,stray,3.1")
         File.WriteAllText(data & "simprices.csv", String.Join(vbCrLf, lines) & vbCrLf)
         storage.Main(book)
         Assert.Contains(" Sim price not found 03/17/2026 for contractedate -1 stray", File.ReadAllLines(data & "log.txt"))
