@@ -1,6 +1,3 @@
-Imports Microsoft.Office.Interop
-Imports Logging.Log
-Imports Storage.DAL
 Imports CommodityStorage
 Imports System.Math
 

@@ -2,16 +2,13 @@ Option Strict Off
 Option Explicit On
 
 Imports System
-Imports Microsoft.Office.Interop
 Imports CurveClass
 Imports CommodityStorage
 Imports PositionClass
 Imports System.Data.SqlClient
 Imports ExtendedDates
-Imports SimCalendar.Calendar
 Imports System.Runtime.InteropServices
 Imports Microsoft.VisualBasic
-Imports StochasticCommodityStorage.solvers
 
 Partial Public Class Storage
 

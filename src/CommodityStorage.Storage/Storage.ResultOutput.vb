@@ -1,8 +1,5 @@
 Imports System.Math
 Imports PositionClass
-Imports ExtendedDates.DaysFunctions250
-Imports SimCalendar.RandomClass
-Imports Logging.Logging
 Imports CurveClass
 Imports Statistics
 

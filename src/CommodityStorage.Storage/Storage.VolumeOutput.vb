@@ -1,13 +1,3 @@
-Imports CommodityStorage.Logging
-Imports CommodityStorage.Positions
-Imports CommodityStorage.Curves
-Imports CommodityStorage.Statistics
-Imports CommodityStorage.SimCalendar
-Imports CommodityStorage.extDate
-Imports lpSolve
-Imports CommodityStorage.FileOperations
-Imports CommodityStorage.modelAnything
-
 Partial Public Class Storage
 
     ''' <summary>
