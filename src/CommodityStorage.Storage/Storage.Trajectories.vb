@@ -161,35 +161,33 @@ Partial Public Class Storage
 
 
         For i = 0 To m_trajectory.GetUpperBound(0)
-            Dim ctr As Integer
-            ctr = i
             For j = 1 To size
                 ' Contracts that have already started get maturity 0 and a discount factor of 1.
                 ' For example, at a rate of 0.05 and a maturity of 0.5, the factor is exp(-0.025),
                 ' about 0.975.
-                If m_trajectory(ctr).transactiondate <= m_trajectory(ctr).trajectory.ContractDate(j) Then
-                    m_trajectory(ctr).trajectory.maturity(j) = o_galtafen.YearFraction(m_trajectory(ctr).transactiondate, m_trajectory(ctr).trajectory.ContractDate(j))
+                If m_trajectory(i).transactiondate <= m_trajectory(i).trajectory.ContractDate(j) Then
+                    m_trajectory(i).trajectory.maturity(j) = daycounter.YearFraction(m_trajectory(i).transactiondate, m_trajectory(i).trajectory.ContractDate(j))
                 Else
-                    m_trajectory(ctr).trajectory.maturity(j) = 0
+                    m_trajectory(i).trajectory.maturity(j) = 0
                 End If
-                If m_trajectory(ctr).trajectory.maturity(j) > 0 Then
-                    m_trajectory(ctr).trajectory.discountfactor(j) = Math.Exp(-1 * m_trajectory(ctr).trajectory.Interest(j) * m_trajectory(ctr).trajectory.maturity(j))
+                If m_trajectory(i).trajectory.maturity(j) > 0 Then
+                    m_trajectory(i).trajectory.discountfactor(j) = Math.Exp(-1 * m_trajectory(i).trajectory.Interest(j) * m_trajectory(i).trajectory.maturity(j))
                 Else
-                    m_trajectory(ctr).trajectory.discountfactor(j) = 1
+                    m_trajectory(i).trajectory.discountfactor(j) = 1
                 End If
             Next j
             ' The day's own rate is taken from curve point 1, and it is discounted back to
             ' MarkDate.
-            m_trajectory(ctr).interest = m_trajectory(ctr).trajectory.Interest(1)
-            If storage_dynamic.dates.MarkDate <= m_trajectory(ctr).transactiondate Then
-                m_trajectory(ctr).maturity = o_galtafen.YearFraction(storage_dynamic.dates.MarkDate, m_trajectory(ctr).transactiondate)
+            m_trajectory(i).interest = m_trajectory(i).trajectory.Interest(1)
+            If storage_dynamic.dates.MarkDate <= m_trajectory(i).transactiondate Then
+                m_trajectory(i).maturity = daycounter.YearFraction(storage_dynamic.dates.MarkDate, m_trajectory(i).transactiondate)
             Else
-                m_trajectory(ctr).maturity = 0
+                m_trajectory(i).maturity = 0
             End If
-            If m_trajectory(ctr).maturity > 0 Then
-                m_trajectory(ctr).discountfactor = Math.Exp(-1 * m_trajectory(ctr).interest * m_trajectory(ctr).maturity)
+            If m_trajectory(i).maturity > 0 Then
+                m_trajectory(i).discountfactor = Math.Exp(-1 * m_trajectory(i).interest * m_trajectory(i).maturity)
             Else
-                m_trajectory(ctr).discountfactor = 1
+                m_trajectory(i).discountfactor = 1
             End If
         Next i
         For j = 0 To trajectories
@@ -197,22 +195,20 @@ Partial Public Class Storage
                 ' Day 0 is written only on the j = 0 pass and later days only on passes with j of
                 ' 1 or more, so with zero trajectories only day 0 gets a header.
                 If (j = 0 And i = 0) Or (j >= 1 And i >= 1) Then
-                    Dim ctr As Integer
-                    ctr = i
                     For lpdim = 1 To size
-                        m_position(i).PositionsHeader.ContractDate(lpdim) = m_trajectory(ctr).trajectory.ContractDate(lpdim)
-                        m_position(i).PositionsHeader.enddate(lpdim) = m_trajectory(ctr).trajectory.enddate(lpdim)
-                        m_position(i).PositionsHeader.expirationdate(lpdim) = m_trajectory(ctr).trajectory.expirationdate(lpdim)
-                        m_position(i).PositionsHeader.name(lpdim) = m_trajectory(ctr).trajectory.name(lpdim)
+                        m_position(i).PositionsHeader.ContractDate(lpdim) = m_trajectory(i).trajectory.ContractDate(lpdim)
+                        m_position(i).PositionsHeader.enddate(lpdim) = m_trajectory(i).trajectory.enddate(lpdim)
+                        m_position(i).PositionsHeader.expirationdate(lpdim) = m_trajectory(i).trajectory.expirationdate(lpdim)
+                        m_position(i).PositionsHeader.name(lpdim) = m_trajectory(i).trajectory.name(lpdim)
                     Next lpdim
-                    m_position(i).transactiondate = m_trajectory(ctr).transactiondate
+                    m_position(i).transactiondate = m_trajectory(i).transactiondate
                 End If
             Next i
         Next j
     End Sub
 
     Private Sub monthindexes(ByVal dataset)
-        Dim Index1, Index2, year As Integer
+        Dim Index1, Index2 As Integer
         Dim i As Integer
         Dim Forwards() As Double
         Dim count As Integer
@@ -238,27 +234,27 @@ Partial Public Class Storage
         Next Index1
     End Sub
     Private Sub readCsvSimulationData(ByVal dataloc As Object, ByVal simvalue As String, ByVal model As Object)
-        Dim FieldName(5) As String
-        Dim index5 As Integer
-        Dim connectString As String
+        Dim fields(5) As String
+        Dim dayindex As Integer
+        Dim filename As String
         Dim fileHandle As Integer
         Dim j As Integer
         Dim traj As Integer
         Dim CurCol As Integer
 
-        index5 = 0
+        dayindex = 0
         ' The path is a plain concatenation, so dataloc must already end with a separator.
-        connectString = dataloc & simvalue
+        filename = dataloc & simvalue
 
         'Open text file for input
         fileHandle = FreeFile()
-        FileOpen(fileHandle, connectString, OpenMode.Input)
+        FileOpen(fileHandle, filename, OpenMode.Input)
         Try
 
             'first row as FieldNames
             For CurCol = 1 To 5
                 ' The header row of five fields is read and discarded.
-                Input(fileHandle, FieldName(CurCol))
+                Input(fileHandle, fields(CurCol))
             Next
 
             traj = 0
@@ -268,25 +264,25 @@ Partial Public Class Storage
                 'read in subsequent data lines
                 For CurCol = 1 To 5
                     If Not EOF(fileHandle) Then
-                        Input(fileHandle, FieldName(CurCol))
+                        Input(fileHandle, fields(CurCol))
                     End If
                 Next
                 ' The columns are trajectory number, curve point name, date, a field used only in the
                 ' log, and price. Val yields 0 for non-numeric text, so such rows are skipped.
-                traj = CInt(Val(FieldName(1)))
+                traj = CInt(Val(fields(1)))
                 statusandlogging("statusbar", model, "Loading SimulationData for trajectory:" & traj.ToString, Nothing, Nothing)
 
-                If traj > 0 AndAlso traj <= m_trajectories AndAlso FieldName(3) <= simcal.lastdate Then
+                If traj > 0 AndAlso traj <= m_trajectories AndAlso fields(3) <= simcal.lastdate Then
                     ' The row's day offset from simcal.firstdate is the trajectory index, which
                     ' requires one calendar entry per day starting at firstdate.
-                    index5 = CInt(DateDiff(DateInterval.Day, simcal.firstdate, CDate(FieldName(3))))
-                    j = Array.IndexOf(m_trajectory(index5).trajectory.name, FieldName(2))
+                    dayindex = CInt(DateDiff(DateInterval.Day, simcal.firstdate, CDate(fields(3))))
+                    j = Array.IndexOf(m_trajectory(dayindex).trajectory.name, fields(2))
                     ' IndexOf returns -1 when the name is missing, and slot 0 of the names is never
                     ' filled, so only positive indexes are real curve points.
                     If j > 0 Then
-                        m_trajectory(index5).simprices(traj).Forward(j) = Convert.ToDouble(FieldName(5))
+                        m_trajectory(dayindex).simprices(traj).Forward(j) = Convert.ToDouble(fields(5))
                     Else
-                        If printflag.Debug = True Or printflag.Log = True Then statusandlogging("message", log, " Sim price not found " & m_trajectory(index5).transactiondate.ToShortDateString & " for contractedate " & j.ToString & " " & FieldName(4).ToString, Nothing, Nothing)
+                        If printflag.Debug = True Or printflag.Log = True Then statusandlogging("message", log, " Sim price not found " & m_trajectory(dayindex).transactiondate.ToShortDateString & " for contractedate " & j.ToString & " " & fields(4).ToString, Nothing, Nothing)
                     End If
                 End If
             End While

@@ -8,7 +8,6 @@ Partial Public Class Storage
     Private curve As New CurveClass.CurveClass           'Load Curve Function
     Public simcal As New SimCalendar.simcalendar  'Load simulation calendar
     Public positions As New PositionClass.Positionclass     'Load Position Class Function
-    Private path As String = "c:\dwork\storage\test\"
     Private solverpath As String = "c:\windows\system32\"
     Public log, dumppos, dumpconstraints, dumprhs, dumpresults, dumpobj, dumpmembers As Object
     Public Const LAMBDA As Double = 0.35
@@ -39,12 +38,11 @@ Partial Public Class Storage
     Public m_value As value
     Public m_volumesummary() As volumesummary
     Public m_trajectoryvolumes(,) As volumesummary
-    Public Shared ReadOnly o_galtafen As New Galtafen.Business.DayCounters.Actual365()
+    Public Shared ReadOnly daycounter As New Galtafen.Business.DayCounters.Actual365()
 
     '-----------Entry Point Procedure-----------
 
     Public Sub Main(ByVal storagemodel As Object)
-        Dim datatype As Type = storagemodel.GetType
         statusandlogging("excelstart", storagemodel, Nothing, Nothing, Nothing)
         'Read in Spreadsheet with static data
         readXcelData(storagemodel)
@@ -464,8 +462,7 @@ Partial Public Class Storage
     Private Sub Main_storage(ByRef storagemodel As Object)
         Dim traj, day As Integer
         Dim basis(CInt((storage_dynamic.CurveSize * 2))) As Double
-        Dim testfloat, testfloat1, testfloat2, testfloat3, savedposition As Double
-        Dim river As Boolean
+        Dim savedgig, savedgadnext, savedgad, savedgigeom, savedposition As Double
         '*************************************
         'Defining Initial Dates for Intrinsic Application of
         'Constraints
@@ -512,12 +509,12 @@ Partial Public Class Storage
         '*******************************************************
         'Save the current state of the system
         '*******************************
-        testfloat = m_storage_iter.gig
+        savedgig = m_storage_iter.gig
         ' Snapshot of the state after the intrinsic solve. It is restored after each trajectory so
         ' every path starts from the same post-intrinsic volumes.
-        testfloat2 = m_storage_iter.gad
-        testfloat1 = m_storage_iter.gadnext
-        testfloat3 = m_storage_iter.gigeom
+        savedgad = m_storage_iter.gad
+        savedgadnext = m_storage_iter.gadnext
+        savedgigeom = m_storage_iter.gigeom
         savedposition = m_storage_iter.position
         '****************************************************************
         'Calculate Extrinsic
@@ -529,7 +526,6 @@ Partial Public Class Storage
             statusandlogging("message", log, "*****Run dates are ending at: " & storage_static.enddate.ToShortDateString, Nothing, Nothing)
             statusandlogging("message", log, "*****For trajectories:" & m_trajectories.ToString, Nothing, Nothing)
         End If
-        river = False
         For traj = 1 To CInt(m_trajectories)
             ' Day 0 belongs to the intrinsic solve, so extrinsic days start at 1.
             For day = 1 To simcal.m_simcal.GetUpperBound(0)
@@ -572,10 +568,10 @@ Partial Public Class Storage
                     End If
                 End If
             Next
-            m_storage_iter.gig = testfloat
-            m_storage_iter.gad = testfloat2
-            m_storage_iter.gadnext = testfloat1
-            m_storage_iter.gigeom = testfloat3
+            m_storage_iter.gig = savedgig
+            m_storage_iter.gad = savedgad
+            m_storage_iter.gadnext = savedgadnext
+            m_storage_iter.gigeom = savedgigeom
             ' The daily counter, period and contract year also go back to their starting values
             ' before the next path.
             m_storage_iter.gaddaily = 0
