@@ -13,15 +13,14 @@ Partial Public Class Storage
         '* This procedure does the following:
         ' 1.Generates the constraint model for the small LP
 #Region "storage_constraint"
-        Dim curvesize As Integer, period As Integer, byNmperiods As Integer, ssigig As Double
+        Dim curvesize As Integer, years As Integer, ssigig As Double
         Dim periodctr As Integer, i As Integer, j As Integer
         Dim isInSmall() As Boolean
         Dim constraintname As String, lowerrange As Double, upperrange As Double
-        Dim shiftnew As Double, x As Double
-        Dim start As Integer, k As Long
-        Dim currenttraj As Integer
+        Dim injectionprice As Double, withdrawalprice As Double
+        Dim start As Integer
         curvesize = storage_dynamic.CurveSize
-        byNmperiods = CInt(storage_dynamic.dates.numberofyears)
+        years = CInt(storage_dynamic.dates.numberofyears)
         ReDim isInSmall(curvesize)
         start = 1
         For i = start To curvesize
@@ -29,23 +28,22 @@ Partial Public Class Storage
         Next i
         ' m_trajectory is indexed by the day counter here, and traj picks the simulated price set
         ' within that entry.
-        currenttraj = dayctr
         If LCase(Valuation) = "intrinsic" Then
             start = 1
 
             For i = start To curvesize
                 'upper bounds for the withdrawals
                 If positions.book.positions(0).Hedge(i) < 0 Then
-                    m_trajectory(currenttraj).ssi.obj(i + curvesize) = -1 * positions.book.positions(0).Hedge(i)
+                    m_trajectory(dayctr).ssi.obj(i + curvesize) = -1 * positions.book.positions(0).Hedge(i)
                 Else
-                    m_trajectory(currenttraj).ssi.obj(i) = -1 * positions.book.positions(0).Hedge(i)
+                    m_trajectory(dayctr).ssi.obj(i) = -1 * positions.book.positions(0).Hedge(i)
 
                 End If
                 ' A non-positive forward prices injection at BIGPRICE times contract size and
                 ' withdrawal at zero. It also flags the month so its bounds are zeroed below.
                 If curve.marketcurve.curves.Forward(i) <= 0 Then
-                    shiftnew = BIGPRICE * storage_static.contractsize
-                    x = 0
+                    injectionprice = BIGPRICE * storage_static.contractsize
+                    withdrawalprice = 0
                     isInSmall(i) = True
                 Else
 
@@ -54,35 +52,35 @@ Partial Public Class Storage
                     ' 0.95 the ask is 3.1 × 0.95 = 2.945; a tariff of 0.05 and fuel of 0.02 make
                     ' it 2.945 + 0.05 + 0.0589 = 3.0539 per unit, which is then multiplied by
                     ' contract size.
-                    shiftnew = ((curve.marketcurve.curves.Forward(i) + (curve.marketcurve.curves.bidask(i) / 2)) * curve.marketcurve.curves.discountfactor(i))
-                    x = ((curve.marketcurve.curves.Forward(i) - (curve.marketcurve.curves.bidask(i) / 2)) * curve.marketcurve.curves.discountfactor(i))
+                    injectionprice = ((curve.marketcurve.curves.Forward(i) + (curve.marketcurve.curves.bidask(i) / 2)) * curve.marketcurve.curves.discountfactor(i))
+                    withdrawalprice = ((curve.marketcurve.curves.Forward(i) - (curve.marketcurve.curves.bidask(i) / 2)) * curve.marketcurve.curves.discountfactor(i))
                     'Issuance cost
-                    shiftnew = (shiftnew + storage_static.Storagecosts.Injection_tariff + (shiftnew * storage_static.Storagecosts.injection_fuel)) * storage_static.contractsize
-                    x = (x + storage_static.Storagecosts.Withdrawal_tariff + (x * storage_static.Storagecosts.withdrawal_fuel)) * storage_static.contractsize
+                    injectionprice = (injectionprice + storage_static.Storagecosts.Injection_tariff + (injectionprice * storage_static.Storagecosts.injection_fuel)) * storage_static.contractsize
+                    withdrawalprice = (withdrawalprice + storage_static.Storagecosts.Withdrawal_tariff + (withdrawalprice * storage_static.Storagecosts.withdrawal_fuel)) * storage_static.contractsize
                 End If
                 'obj coefficients for the gi and gw variable
-                m_trajectory(currenttraj).ssi.obj(i) = shiftnew
-                m_trajectory(currenttraj).ssi.obj(i + curvesize) = x
+                m_trajectory(dayctr).ssi.obj(i) = injectionprice
+                m_trajectory(dayctr).ssi.obj(i + curvesize) = withdrawalprice
             Next i
         Else
             start = 1
             For i = start To curvesize
                 ' Same pricing as the intrinsic branch, but from path traj's simulated forwards
                 ' with this entry's own spread and discount factors.
-                If m_trajectory(currenttraj).simprices(traj).Forward(i) <= 0 Then
-                    shiftnew = (BIGPRICE * storage_static.contractsize)
-                    x = 0
+                If m_trajectory(dayctr).simprices(traj).Forward(i) <= 0 Then
+                    injectionprice = (BIGPRICE * storage_static.contractsize)
+                    withdrawalprice = 0
                     isInSmall(i) = True
                 Else
-                    shiftnew = ((m_trajectory(currenttraj).simprices(traj).Forward(i) + (m_trajectory(currenttraj).trajectory.bidask(i) / 2)) * m_trajectory(currenttraj).trajectory.discountfactor(i))
+                    injectionprice = ((m_trajectory(dayctr).simprices(traj).Forward(i) + (m_trajectory(dayctr).trajectory.bidask(i) / 2)) * m_trajectory(dayctr).trajectory.discountfactor(i))
                     'Issuance cost added to coeffecient
-                    x = ((m_trajectory(currenttraj).simprices(traj).Forward(i) - (m_trajectory(currenttraj).trajectory.bidask(i) / 2)) * m_trajectory(currenttraj).trajectory.discountfactor(i))
-                    shiftnew = (shiftnew + storage_static.Storagecosts.Injection_tariff + (shiftnew * storage_static.Storagecosts.injection_fuel)) * storage_static.contractsize
-                    x = (x + storage_static.Storagecosts.Withdrawal_tariff + (x * storage_static.Storagecosts.withdrawal_fuel)) * storage_static.contractsize
+                    withdrawalprice = ((m_trajectory(dayctr).simprices(traj).Forward(i) - (m_trajectory(dayctr).trajectory.bidask(i) / 2)) * m_trajectory(dayctr).trajectory.discountfactor(i))
+                    injectionprice = (injectionprice + storage_static.Storagecosts.Injection_tariff + (injectionprice * storage_static.Storagecosts.injection_fuel)) * storage_static.contractsize
+                    withdrawalprice = (withdrawalprice + storage_static.Storagecosts.Withdrawal_tariff + (withdrawalprice * storage_static.Storagecosts.withdrawal_fuel)) * storage_static.contractsize
                 End If
                 'obj coefficients for the gi and gw variable
-                m_trajectory(currenttraj).ssi.obj(i) = shiftnew
-                m_trajectory(currenttraj).ssi.obj(i + curvesize) = x
+                m_trajectory(dayctr).ssi.obj(i) = injectionprice
+                m_trajectory(dayctr).ssi.obj(i + curvesize) = withdrawalprice
             Next i
         End If
         ' 2. Generates the lower and upper bounds on withdrawals and injections for next L days.
@@ -90,23 +88,23 @@ Partial Public Class Storage
             ' monthlyvolumes returns the withdrawal limit in its fourth argument and the injection
             ' limit in its fifth, so lowerrange holds the withdrawal cap and upperrange holds the
             ' injection cap.
-            Call monthlyvolumes(i, m_trajectory(currenttraj).trajectory.ContractDate(i), m_trajectory(currenttraj).trajectory.enddate(i), lowerrange, upperrange)
+            Call monthlyvolumes(i, m_trajectory(dayctr).trajectory.ContractDate(i), m_trajectory(dayctr).trajectory.enddate(i), lowerrange, upperrange)
             ' Flagged months and months whose contract date falls before the deal start get all
             ' four bounds set to zero.
-            If isInSmall(i) Or m_trajectory(currenttraj).trajectory.ContractDate(i) < storage_static.DealStartDate Then
+            If isInSmall(i) Or m_trajectory(dayctr).trajectory.ContractDate(i) < storage_static.DealStartDate Then
                 upperrange = 0
                 lowerrange = 0
             End If
             'upper bound on gi variable changed on 2/10/2007
-            m_trajectory(currenttraj).ssi.lowerbd(i) = Math.Min(-upperrange, 0)
+            m_trajectory(dayctr).ssi.lowerbd(i) = Math.Min(-upperrange, 0)
             'lower bound on gw variable
-            m_trajectory(currenttraj).ssi.lowerbd(i + curvesize) = 0
+            m_trajectory(dayctr).ssi.lowerbd(i + curvesize) = 0
             ' Injections are carried as non-positive gi values, so gi lies in [-injection cap, 0]
             ' and gw in [0, withdrawal cap]. An injection cap of 5000 gives gi in [-5000, 0].
-            m_trajectory(currenttraj).ssi.upperbd(i) = 0
-            m_trajectory(currenttraj).ssi.upperbd(i + curvesize) = lowerrange
+            m_trajectory(dayctr).ssi.upperbd(i) = 0
+            m_trajectory(dayctr).ssi.upperbd(i + curvesize) = lowerrange
             'If the upper bound and the lower bound is zero then mark it as "not in small"
-            If (m_trajectory(currenttraj).ssi.lowerbd(i) = 0 And m_trajectory(currenttraj).ssi.lowerbd(i + curvesize) = 0 And m_trajectory(currenttraj).ssi.upperbd(i) = 0 And m_trajectory(currenttraj).ssi.upperbd(i + curvesize) = 0) Then
+            If (m_trajectory(dayctr).ssi.lowerbd(i) = 0 And m_trajectory(dayctr).ssi.lowerbd(i + curvesize) = 0 And m_trajectory(dayctr).ssi.upperbd(i) = 0 And m_trajectory(dayctr).ssi.upperbd(i + curvesize) = 0) Then
                 ' A month with all bounds zero is flagged, so steps 4 and 5 drop its capacity
                 ' rows.
                 isInSmall(i) = True
@@ -118,30 +116,30 @@ Partial Public Class Storage
         ' the LP files are shared by sites. This mechanism allows some changes to be applied custom.
         ' we can define this code at the site level in the? future to add / modify constraints.
         ssigig = Math.Round(m_storage_iter.gig + m_storage_iter.gadnext + m_storage_iter.gad, 3)
-        For periodctr = 0 To byNmperiods
-            constraintname = m_trajectory(currenttraj).ssi.master.consnames(periodctr)
+        For periodctr = 0 To years
+            constraintname = m_trajectory(dayctr).ssi.master.consnames(periodctr)
             ' uses the first constraint row "Master 0" for tqi (T plus 0 which is the current year inventory)
             ' solves the LPs for storage on expiration date, when referring to non existant contracts for next year.
             If constraintname = "Master 0" Then
                 ' The rhs is the inventory clamped into [0, MSQ]. With MSQ 1000, an inventory of
                 ' 1200 gives 1000 and one of -5 gives 0.
-                m_trajectory(currenttraj).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
-                m_trajectory(currenttraj).ssi.master.cons(periodctr) = 3
+                m_trajectory(dayctr).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
+                m_trajectory(dayctr).ssi.master.cons(periodctr) = 3
             ElseIf constraintname = "Master" & Str(periodctr) Then
                 If storage_static.emtbymarflag Then
-                    If m_trajectory(currenttraj).month <> seasonset(storage_static.commodity_type, False) And simcal.m_simcal(dayctr).seasonnumber = 1 Then
-                        m_trajectory(currenttraj).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
+                    If m_trajectory(dayctr).month <> seasonset(storage_static.commodity_type, False) And simcal.m_simcal(dayctr).seasonnumber = 1 Then
+                        m_trajectory(dayctr).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
                     ElseIf m_storage_iter.currentyear = storage_dynamic.dates.numberofyears Then
-                        m_trajectory(currenttraj).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
+                        m_trajectory(dayctr).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
                     Else
                         ' Under emtbymarflag the row is forced to zero unless the trajectory month
                         ' differs from seasonset in season 1, or this is the last year.
-                        m_trajectory(currenttraj).ssi.master.consrhs(periodctr) = 0
+                        m_trajectory(dayctr).ssi.master.consrhs(periodctr) = 0
                     End If
                 Else
-                    m_trajectory(currenttraj).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
+                    m_trajectory(dayctr).ssi.master.consrhs(periodctr) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
                 End If
-                m_trajectory(currenttraj).ssi.master.cons(periodctr) = 3
+                m_trajectory(dayctr).ssi.master.cons(periodctr) = 3
             End If
         Next periodctr
         ' Select Case takes the first match, so with a single year the last-year branch runs and
@@ -152,36 +150,36 @@ Partial Public Class Storage
                 ' on this ssi leaves their rhs and type as they were. This call's values are
                 ' already written by then.
                 For j = 1 To CInt(m_storage_iter.currentyear)
-                    m_trajectory(currenttraj).ssi.master.consnames(j) = "SKIP"
+                    m_trajectory(dayctr).ssi.master.consnames(j) = "SKIP"
                 Next j
             Case 1
-                m_trajectory(currenttraj).ssi.master.consnames(byNmperiods) = "SKIP"
+                m_trajectory(dayctr).ssi.master.consnames(years) = "SKIP"
             Case Else
                 For j = 1 To CInt(m_storage_iter.currentyear)
-                    m_trajectory(currenttraj).ssi.master.consnames(j) = "SKIP"
+                    m_trajectory(dayctr).ssi.master.consnames(j) = "SKIP"
                 Next j
         End Select
         ' 4. Generates the application of capacity constraints on withdrawals for next L years
         For j = start To curvesize
             ' The first month always keeps its row, even when flagged.
             If isInSmall(j) = False Or j = 1 Then
-                m_trajectory(currenttraj).ssi.lincon1.cons(j) = 1
+                m_trajectory(dayctr).ssi.lincon1.cons(j) = 1
                 ' The rhs is the free space MSQ minus inventory, clamped to [0, MSQ]. MSQ 1000 and
                 ' inventory 300 give 700, and an inventory above MSQ gives 0.
-                m_trajectory(currenttraj).ssi.lincon1.consrhs(j) = Math.Min(storage_static.MSQ, Math.Max(0, storage_static.MSQ - ssigig))
+                m_trajectory(dayctr).ssi.lincon1.consrhs(j) = Math.Min(storage_static.MSQ, Math.Max(0, storage_static.MSQ - ssigig))
             Else
-                m_trajectory(currenttraj).ssi.lincon1.consnames(j) = "SKIP"
+                m_trajectory(dayctr).ssi.lincon1.consnames(j) = "SKIP"
             End If
         Next j
         ' 5. generates the application of capacity constraints on injection for next L years
         For j = start To curvesize
             If isInSmall(j) = False Or j = 1 Then
-                m_trajectory(currenttraj).ssi.lincon2.cons(j) = 1
+                m_trajectory(dayctr).ssi.lincon2.cons(j) = 1
                 ' This rhs is the inventory itself clamped to [0, MSQ], the counterpart of
                 ' lincon1's free space.
-                m_trajectory(currenttraj).ssi.lincon2.consrhs(j) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
+                m_trajectory(dayctr).ssi.lincon2.consrhs(j) = Math.Min(storage_static.MSQ, Math.Max(0, ssigig))
             Else
-                m_trajectory(currenttraj).ssi.lincon2.consnames(j) = "SKIP"
+                m_trajectory(dayctr).ssi.lincon2.consnames(j) = "SKIP"
             End If
         Next j
         ' 6. we do not have to set the rhs values because the LPSolve component reads the inventory
@@ -202,12 +200,12 @@ Partial Public Class Storage
         '*     1. this function does the job of compiling the delta / sensitivity of the storage usage to the underlying forward curve
         '***********************************************************************************
 #Region "compileDelta"
-        Dim inWithdrawal As Boolean, byNmperiods As Integer
+        Dim inWithdrawal As Boolean, curvesize As Integer
         Dim count As Long
         ' Slot 0 is never filled and values are appended from index 1, so an upper bound above 0
         ' means at least one value was collected.
         Dim tmp(0) As Double
-        byNmperiods = storage_dynamic.CurveSize
+        curvesize = storage_dynamic.CurveSize
         inWithdrawal = True
         For count = 1 To m_trajectories
             ' On day 0 only ssr(0) is read. count is forced to 0 here and pushed past
@@ -231,14 +229,14 @@ Partial Public Class Storage
                 End If
             ElseIf type = True Then
                 If type2 = False Then
-                    If Not Double.IsInfinity(volumes.ssr(count).upper(month + byNmperiods)) Then
+                    If Not Double.IsInfinity(volumes.ssr(count).upper(month + curvesize)) Then
                         ReDim Preserve tmp(tmp.GetUpperBound(0) + 1)
-                        tmp(tmp.GetUpperBound(0)) = volumes.ssr(count).upper(month + byNmperiods)
+                        tmp(tmp.GetUpperBound(0)) = volumes.ssr(count).upper(month + curvesize)
                     End If
                 Else
-                    If Not Double.IsInfinity(volumes.ssr(count).lower(month + byNmperiods)) Then
+                    If Not Double.IsInfinity(volumes.ssr(count).lower(month + curvesize)) Then
                         ReDim Preserve tmp(tmp.GetUpperBound(0) + 1)
-                        tmp(tmp.GetUpperBound(0)) = volumes.ssr(count).lower(month + byNmperiods)
+                        tmp(tmp.GetUpperBound(0)) = volumes.ssr(count).lower(month + curvesize)
                     End If
                 End If
             End If
@@ -307,7 +305,6 @@ Partial Public Class Storage
     ''' </summary>
     Private Sub monthlyvolumes(ByVal period As Long, ByVal contractdate As Date, ByVal enddate As Date, ByRef mmwq As Double, ByRef mmiq As Double)
         'This matches the dates given for the injection and withdrawal 
-        Dim mmwq2 As Double, mmiq2 As Double
         Dim gigVal As Double
         Dim gadVal As Double
         ' we need to use dailyratchets only as the logic for filling in MSQ of injection/withdrawal capacity
@@ -315,8 +312,6 @@ Partial Public Class Storage
         Dim dmwq As Double = storage_static.dailyratchets(Month(contractdate)).mdwq
         Dim dmiq As Double = storage_static.dailyratchets(Month(contractdate)).mdiq
 
-        mmiq2 = 0
-        mmwq2 = 0
         Select Case period
             Case 1 'assign for period = 1
                 gigVal = m_storage_iter.gig
