@@ -10,7 +10,7 @@ Partial Public Class Storage
         Dim outputstartdate As Date
         Dim jj, hh, uu, ii, jjj As Integer
         Dim ss As Integer
-        Dim sheetname As String
+        Dim rangename As String
         Dim AverageVolumeBought(), AverageVolumeSold(), AverageVolumeSoldEndOfMonth() As Double
         Dim AverageVolumeBoughtT(,) As volumesummary
         Dim AverageVolumeSoldEndOfMonthT() As volumesummary
@@ -23,11 +23,11 @@ Partial Public Class Storage
         "Average Inventory", "Count Inventory", "StDev Inventory", "Max Inventory", "Min Inventory", _
         "Average EOM Inv."}
         Dim rr, area As Object
-        Dim ArrayAverageVolumeBought() As Double
+        Dim MonthEndInventory() As Double
 
         ReDim AverageVolumeBought(storage_dynamic.CurveSize)
         ReDim AverageVolumeSoldEndOfMonth(storage_dynamic.CurveSize)
-        ReDim ArrayAverageVolumeBought(m_trajectories)
+        ReDim MonthEndInventory(m_trajectories)
         ReDim AverageVolumeSold(storage_dynamic.CurveSize)
         ReDim AverageVolumeBoughtT(m_trajectories, storage_dynamic.CurveSize)
         ReDim AverageVolumeSoldEndOfMonthT(storage_dynamic.dates.months)
@@ -48,15 +48,15 @@ Partial Public Class Storage
                 ReDim m_volumesummary(ii).Inventory(ss)
                 ReDim AverageVolumeSoldEndOfMonthT(ii).bought(ss)
             Next
-            sheetname = "volumetitlefin"
-            area = model.worksheets("Data Output Combined").range(sheetname)
+            rangename = "volumetitlefin"
+            area = model.worksheets("Data Output Combined").range(rangename)
             area.offset(0, -1).value = "Total Across Month"
             area.offset(0, -1).font.bold = True
             area.offset(0, -1).font.name = "Arial"
             area.offset(0, -1).font.size = 10
             area = Nothing
             rr = Nothing
-            area = model.worksheets("Data Output").range(sheetname)
+            area = model.worksheets("Data Output").range(rangename)
             area.offset(0, -1).value = "Combined of " & HEADERS(1) & "/" & HEADERS(6)
             area.offset(0, -1).font.bold = True
             area.offset(0, -1).font.name = "Arial"
@@ -64,7 +64,7 @@ Partial Public Class Storage
             area.offset(0, -1).wraptext = True
             area.offset(0, -1).rows.autofit()
             area = Nothing
-            area = model.worksheets("Data Output").range(sheetname)
+            area = model.worksheets("Data Output").range(rangename)
             ' "Data Output" holds three stacked blocks, each months+1 rows tall: net at block
             ' 0, bought at block 1, sold at block 2. With 12 months the bought title is at row
             ' 13 and the sold title at row 26, both relative to the anchor.
@@ -73,7 +73,7 @@ Partial Public Class Storage
             area.offset(storage_dynamic.dates.months + 1, -1).font.name = "Arial"
             area.offset(storage_dynamic.dates.months + 1, -1).font.size = 10
             area = Nothing
-            area = model.worksheets("Data Output").range(sheetname)
+            area = model.worksheets("Data Output").range(rangename)
             ' Probability columns start n columns to the right of the averages. Contract jj
             ' writes its average at column jj-1 and its probability at column n+jj-1.
             area.offset(storage_dynamic.dates.months + 1, n + 1).value = HEADERS(1) & " Probalities"
@@ -81,13 +81,13 @@ Partial Public Class Storage
             area.offset(storage_dynamic.dates.months + 1, n + 1).font.name = "Arial"
             area.offset(storage_dynamic.dates.months + 1, n + 1).font.size = 10
             area = Nothing
-            area = model.worksheets("Data Output").range(sheetname)
+            area = model.worksheets("Data Output").range(rangename)
             area.offset(2 * (storage_dynamic.dates.months + 1), -1).value = HEADERS(6)
             area.offset(2 * (storage_dynamic.dates.months + 1), -1).font.bold = True
             area.offset(2 * (storage_dynamic.dates.months + 1), -1).font.name = "Arial"
             area.offset(2 * (storage_dynamic.dates.months + 1), -1).font.size = 10
             area = Nothing
-            area = model.worksheets("Data Output").range(sheetname)
+            area = model.worksheets("Data Output").range(rangename)
             area.offset(2 * (storage_dynamic.dates.months + 1), n + 1).value = HEADERS(6) & " Probalities"
             area.offset(2 * (storage_dynamic.dates.months + 1), n + 1).font.bold = True
             area.offset(2 * (storage_dynamic.dates.months + 1), n + 1).font.name = "Arial"
@@ -98,18 +98,18 @@ Partial Public Class Storage
             'volumes
             For jj = 1 To n
                 If jj = 1 Then
-                    sheetname = "volumetitle"
+                    rangename = "volumetitle"
                     rr = model.worksheets("Physical Output")
                     ' Labels HEADERS(1..20) go on rows 1..20, the same rows the first
                     ' contract's statistics use below.
                     For uu = 0 To 20
                         If uu = 0 Then
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area.offset(0, -1).value = "Per Day X Transaction"
                             area.offset(0, -1).font.bold = True
                             area = Nothing
                         Else
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area.offset(uu, -1).value = HEADERS(uu)
                             area.offset(uu, -1).font.bold = True
                         End If
@@ -117,22 +117,22 @@ Partial Public Class Storage
                     ' HEADERS(21), "Average EOM Inv.", is placed at row 23. The month-end
                     ' inventory loop writes to that same row (uu = 23).
                     uu = 22
-                    area = rr.range(sheetname)
+                    area = rr.range(rangename)
                     area.offset(uu + 1, -1).value = HEADERS(uu - 1)
                     area.offset(uu + 1, -1).font.bold = True
                     area = Nothing
                     rr = Nothing
                 Else
-                    sheetname = "volumetitlefin"
+                    rangename = "volumetitlefin"
                     For uu = 0 To 0
-                        area = model.worksheets("Data Output").range(sheetname)
+                        area = model.worksheets("Data Output").range(rangename)
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).value = m_position(0).PositionsHeader.ContractDate(jj).ToShortDateString
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).numberformat = "m/d/yyyy"
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).font.bold = True
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).font.name = "Arial"
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).font.size = 10
                         area = Nothing
-                        area = model.worksheets("Data Output").range(sheetname)
+                        area = model.worksheets("Data Output").range(rangename)
                         area.offset(uu * (storage_dynamic.dates.months + 1), n + jj - 1).value = m_position(0).PositionsHeader.ContractDate(jj).ToShortDateString
                         area.offset(uu * (storage_dynamic.dates.months + 1), n + jj - 1).numberformat = "m/d/yyyy"
                         area.offset(uu * (storage_dynamic.dates.months + 1), n + jj - 1).font.bold = True
@@ -140,7 +140,7 @@ Partial Public Class Storage
                         area.offset(uu * (storage_dynamic.dates.months + 1), n + jj - 1).font.size = 10
                         area.offset(uu * (storage_dynamic.dates.months + 1), n + jj - 1).columns.autofit()
                         area = Nothing
-                        area = model.worksheets("Data Output Combined").range(sheetname)
+                        area = model.worksheets("Data Output Combined").range(rangename)
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).value = m_position(0).PositionsHeader.ContractDate(jj).ToShortDateString
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).numberformat = "m/d/yyyy"
                         area.offset(uu * (storage_dynamic.dates.months + 1), jj - 1).font.bold = True
@@ -211,22 +211,22 @@ Partial Public Class Storage
                             ' the average ratio per path.
                             If m_volumesummary(ii).bought(kk) <> 0 Then
                                 m_volumesummary(ii).boughtcnt += _
-                                (m_trajectoryvolumes(kk, ii).bought.GetUpperBound(0) / CType(hh, Double))
+                                (m_trajectoryvolumes(kk, ii).bought.GetUpperBound(0) / hh)
                             End If
                             m_volumesummary(ii).sold(kk) = average(m_trajectoryvolumes(kk, ii).sold)
                             If m_volumesummary(ii).sold(kk) <> 0 Then
                                 m_volumesummary(ii).soldcnt += _
-                                (m_trajectoryvolumes(kk, ii).sold.GetUpperBound(0) / CType(hh, Double))
+                                (m_trajectoryvolumes(kk, ii).sold.GetUpperBound(0) / hh)
                             End If
                             m_volumesummary(ii).delivered(kk) = average(m_trajectoryvolumes(kk, ii).delivered)
                             If m_volumesummary(ii).delivered(kk) <> 0 Then
                                 m_volumesummary(ii).deliveredcnt += _
-                            (m_trajectoryvolumes(kk, ii).delivered.GetUpperBound(0) / CType(hh, Double))
+                            (m_trajectoryvolumes(kk, ii).delivered.GetUpperBound(0) / hh)
                             End If
                             m_volumesummary(ii).Inventory(kk) = average(m_trajectoryvolumes(kk, ii).Inventory)
                             If m_volumesummary(ii).Inventory(kk) <> 0 Then
                                 m_volumesummary(ii).Inventorycnt += _
-                            (m_trajectoryvolumes(kk, ii).Inventory.GetUpperBound(0) / CType(hh, Double))
+                            (m_trajectoryvolumes(kk, ii).Inventory.GetUpperBound(0) / hh)
                             End If
                             m_volumesummary(ii).month = m_trajectoryvolumes(kk, ii).month
                             m_volumesummary(ii).year = m_trajectoryvolumes(kk, ii).year
@@ -236,9 +236,6 @@ Partial Public Class Storage
                 Next
                 'next loop by month
                 'output
-                If jj = 2 Then
-                    jj = 2
-                End If
                 uu = 16
                 For ii = 1 To storage_dynamic.dates.months
                     'dates
@@ -248,74 +245,74 @@ Partial Public Class Storage
                     area.font.bold = True
                     area = Nothing
                     If jj = 1 Then
-                        sheetname = "volumetitle"
+                        rangename = "volumetitle"
                         rr = model.worksheets("Physical Output")
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(0, ii - 1).value = m_volumesummary(ii).year.ToString & "-" & _
                         m_volumesummary(ii).month.ToString.PadLeft(2, "0")
                         t = average(m_volumesummary(ii).bought)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         ' Bought figures are written negated. Since max(-x) = -min(x), the
                         ' negated minimum is the largest figure shown and belongs in the Max
                         ' row.
                         area.offset(1, ii - 1).value = -System.Math.Round(t, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         ' The accumulated day-ratio divided by the path count gives the
                         ' average share of days with activity.
                         area.offset(2, ii - 1).value = System.Math.Round(m_volumesummary(ii).boughtcnt / m_trajectories, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(3, ii - 1).value = System.Math.Round(STDDEVS(m_volumesummary(ii).bought, t), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(4, ii - 1).value = -System.Math.Round(min(m_volumesummary(ii).bought), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(5, ii - 1).value = -System.Math.Round(max(m_volumesummary(ii).bought), 2)
                         t = average(m_volumesummary(ii).sold)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(6, ii - 1).value = -System.Math.Round(t, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(7, ii - 1).value = System.Math.Round(m_volumesummary(ii).soldcnt / m_trajectories, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(8, ii - 1).value = System.Math.Round(STDDEVS(m_volumesummary(ii).sold, t), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         ' Sold figures are written negated like bought ones, so the Max row
                         ' takes the negated minimum.
                         area.offset(9, ii - 1).value = -System.Math.Round(min(m_volumesummary(ii).sold), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(10, ii - 1).value = -System.Math.Round(max(m_volumesummary(ii).sold), 2)
                         t = average(m_volumesummary(ii).delivered)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(11, ii - 1).value = System.Math.Round(t, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(12, ii - 1).value = System.Math.Round(m_volumesummary(ii).deliveredcnt / m_trajectories, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(13, ii - 1).value = System.Math.Round(STDDEVS(m_volumesummary(ii).delivered, t), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(14, ii - 1).value = System.Math.Round(max(m_volumesummary(ii).delivered), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(15, ii - 1).value = System.Math.Round(min(m_volumesummary(ii).delivered), 2)
                         t = average(m_volumesummary(ii).Inventory)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(16, ii - 1).value = System.Math.Round(t, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(17, ii - 1).value = System.Math.Round(m_volumesummary(ii).Inventorycnt / m_trajectories, 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(18, ii - 1).value = System.Math.Round(STDDEVS(m_volumesummary(ii).Inventory, t), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(19, ii - 1).value = System.Math.Round(max(m_volumesummary(ii).Inventory), 2)
-                        area = rr.range(sheetname)
+                        area = rr.range(rangename)
                         area.offset(20, ii - 1).value = System.Math.Round(min(m_volumesummary(ii).Inventory), 2)
                         '*************
                         area = Nothing
                         rr = Nothing
                     Else
                         'combined volumes
-                        sheetname = "volumetitlefin"
+                        rangename = "volumetitlefin"
                         ' Contracts after the first go to the combined sheets rather than
                         ' "Physical Output".
                         If jj > 1 Then
                             rr = model.worksheets("Data Output Combined")
                             t = 0
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii, -2)
                             area.value = m_volumesummary(ii).year.ToString & "-" & _
                             m_volumesummary(ii).month.ToString.PadLeft(2, "0")
@@ -323,7 +320,7 @@ Partial Public Class Storage
                             area.font.name = "Arial"
                             area.font.size = 10
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 0 * (storage_dynamic.dates.months + 1), jj - 1)
                             ' The negated average of per-path intrinsic values is summed
                             ' across contracts into AverageVolumeSoldEndOfMonth(ii). It is
@@ -339,7 +336,7 @@ Partial Public Class Storage
                             rr = Nothing
                             'physical
                             rr = model.worksheets("Data Output")
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii, -1)
                             area.value = m_volumesummary(ii).year.ToString & "-" & _
                             m_volumesummary(ii).month.ToString.PadLeft(2, "0")
@@ -347,7 +344,7 @@ Partial Public Class Storage
                             area.font.name = "Arial"
                             area.font.size = 10
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 1 * (storage_dynamic.dates.months + 1), -1)
                             area.value = m_volumesummary(ii).year.ToString & "-" & _
                             m_volumesummary(ii).month.ToString.PadLeft(2, "0")
@@ -355,7 +352,7 @@ Partial Public Class Storage
                             area.font.name = "Arial"
                             area.font.size = 10
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 2 * (storage_dynamic.dates.months + 1), -1)
                             area.value = m_volumesummary(ii).year.ToString & "-" & _
                             m_volumesummary(ii).month.ToString.PadLeft(2, "0")
@@ -371,7 +368,7 @@ Partial Public Class Storage
 
                             Dim ss2 As Double = average(m_volumesummary(ii).sold)
                             AverageVolumeSold(ii) += System.Math.Round(ss2, 3)
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 0 * (storage_dynamic.dates.months + 1), jj - 1)
                             ' Net is each side's average weighted by its activity share, with
                             ' bought and sold both subtracted. For example, t = 100 at 0.5 and
@@ -383,7 +380,7 @@ Partial Public Class Storage
                             area.font.bold = False
                             area.NumberFormat = "#,##0.00"
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 1 * (storage_dynamic.dates.months + 1), jj - 1)
                             area.value = -t
                             area.font.name = "Arial"
@@ -391,7 +388,7 @@ Partial Public Class Storage
                             area.font.bold = False
                             area.NumberFormat = "#,##0.00"
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 1 * (storage_dynamic.dates.months + 1), jj + n - 1)
                             area.value = m_volumesummary(ii).boughtcnt / m_trajectories
                             area.font.name = "Arial"
@@ -399,7 +396,7 @@ Partial Public Class Storage
                             area.font.bold = False
                             area.NumberFormat = "###.###%"
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 2 * (storage_dynamic.dates.months + 1), jj - 1)
                             area.value = -ss2
                             area.font.name = "Arial"
@@ -407,7 +404,7 @@ Partial Public Class Storage
                             area.font.bold = False
                             area.NumberFormat = "#,##0.00"
                             area = Nothing
-                            area = rr.range(sheetname)
+                            area = rr.range(rangename)
                             area = area.offset(ii + 2 * (storage_dynamic.dates.months + 1), jj + n - 1)
                             area.value = m_volumesummary(ii).soldcnt / m_trajectories
                             area.font.name = "Arial"
@@ -432,14 +429,14 @@ Partial Public Class Storage
         ' n is reused from here on as the count of month ends written, no longer the curve
         ' size.
         n = 0
-        sheetname = "volumetitlefin"
-        ArrayAverageVolumeBought.Initialize()
-        rr = model.worksheets("Data Output").range(sheetname)
+        rangename = "volumetitlefin"
+        MonthEndInventory.Initialize()
+        rr = model.worksheets("Data Output").range(rangename)
         area = rr.offset(0, 0)
         area.value = "EOMonth Inv."
         area.font.bold = True
         area = Nothing
-        rr = model.worksheets("Data Output Combined").range(sheetname)
+        rr = model.worksheets("Data Output Combined").range(rangename)
         area = rr.offset(0, 0)
         area.value = "EOMonth Inv."
         area.font.bold = True
@@ -449,14 +446,14 @@ Partial Public Class Storage
         For jjj = 1 To simcal.m_simcal.GetUpperBound(0)
             If m_trajectory(jjj).transactiondate = extdate.intnx(DateInterval.Month, m_trajectory(jjj).transactiondate, 0, "end") Then
                 For ii = 1 To m_trajectories
-                    ArrayAverageVolumeBought(ii) = m_trajectory(jjj).dailyvolumes(ii).gig
+                    MonthEndInventory(ii) = m_trajectory(jjj).dailyvolumes(ii).gig
                 Next
                 n += 1
-                t = average(ArrayAverageVolumeBought)
-                rr = model.worksheets("Data Output").range(sheetname)
+                t = average(MonthEndInventory)
+                rr = model.worksheets("Data Output").range(rangename)
                 area = rr.offset(n, 0)
                 area.value = System.Math.Round(t, 2)
-                rr = model.worksheets("Data Output Combined").range(sheetname)
+                rr = model.worksheets("Data Output Combined").range(rangename)
                 area = rr.offset(n, 0)
                 area.value = System.Math.Round(t, 2)
                 uu = 23
@@ -499,7 +496,7 @@ Partial Public Class Storage
                 End If
                 area = Nothing
                 '************************************
-                rr = model.worksheets("Data Output Combined").range(sheetname)
+                rr = model.worksheets("Data Output Combined").range(rangename)
                 area = rr.offset(n, -1)
                 area.value = t + AverageVolumeSoldEndOfMonth(n)
                 area.font.name = "Arial"
