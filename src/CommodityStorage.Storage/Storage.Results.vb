@@ -20,15 +20,10 @@ Partial Public Class Storage
         'k = 0 : intrinsic value between [0;T]
         'k > 0 : extrinsic value between [0;T] for each trajectory
 
-        'trajectories
-        Dim loopmark As Integer
         ' Paths run from 1 to m_trajectories, so s_profit and TotalProfit need rows 0 to
         ' m_trajectories.
-        loopmark = m_trajectories
 
         statusandlogging("statusbar", model, "Calculating model values", Nothing, Nothing)
-        k = 0
-        t = 0
         ' calculs pour les trajectoires etendue sur l'horizon d'analyse
         For k = 0 To 0
             ' extrinsic only we calculate intrinsic at the bid and ask
@@ -71,7 +66,7 @@ Partial Public Class Storage
         Next k
 
         ' calculs pour les trajectoires etendue sur l'horizon d'analyse
-        For k = 1 To loopmark
+        For k = 1 To m_trajectories
             ' Day 0 holds the intrinsic plan, so simulated days start at 1. On day 1 the previous
             ' position is taken from m_position(0).positions(0).
             For t = 1 To simcal.m_simcal.GetUpperBound(0)
