@@ -17,12 +17,9 @@ Partial Public Class Storage
         Dim a As Long
         Dim i As Integer
         Dim r As Integer
-        Dim prov As New System.Globalization.NumberFormatInfo
         Dim tn As Integer
         Dim bought, sold As Object
         Dim AbbrHeader() As String
-        Dim tdate As DateTime
-        Dim ttype As System.Type
         ReDim AbbrHeader(2)
         AbbrHeader(0) = ""
         AbbrHeader(1) = "Buy(Long) Side"
@@ -44,7 +41,7 @@ Partial Public Class Storage
                         Else
                             tn = CInt(a)
                         End If
-                        If m_trajectory(C).ssr(i).lower(a) > -1.0E+30 And m_trajectory(C).ssr(i).lower(a) < LPsolveinf And m_trajectory(C).ssr(i).lower(a) > -1.0E+20 Then
+                        If m_trajectory(C).ssr(i).lower(a) > -LPsolveinf And m_trajectory(C).ssr(i).lower(a) < LPsolveinf And m_trajectory(C).ssr(i).lower(a) > -PriceUpperBND Then
                             ' Turns the shadow price into a per-unit buy bound by dividing by
                             ' contract size, taking off the injection tariff and grossing up
                             ' for fuel. Example: 1000 / 10 = 100, minus tariff 5 = 95, over
@@ -61,7 +58,7 @@ Partial Public Class Storage
 
                         ' Upper entries are also dropped at or above PriceUpperBND, not only
                         ' at solver infinity.
-                        If m_trajectory(C).ssr(i).upper(a) > -1.0E+30 And m_trajectory(C).ssr(i).upper(a) < LPsolveinf And m_trajectory(C).ssr(i).upper(a) < PriceUpperBND Then
+                        If m_trajectory(C).ssr(i).upper(a) > -LPsolveinf And m_trajectory(C).ssr(i).upper(a) < LPsolveinf And m_trajectory(C).ssr(i).upper(a) < PriceUpperBND Then
                             m_trajectory(C).ssr(i).upper(a) = (((m_trajectory(C).ssr(i).upper(a) / storage_static.contractsize) - storage_static.Storagecosts.Withdrawal_tariff) / (1 + storage_static.Storagecosts.withdrawal_fuel))
                             ' The sell bound adds half the spread where the buy bound
                             ' subtracts it, and it takes off the withdrawal tariff and
@@ -166,8 +163,8 @@ Partial Public Class Storage
         ' m_trajectory and m_volumesummary are indexed by calendar day here, m_simcal must not
         ' have more entries than m_trajectory.
         For c = 0 To simcal.m_simcal.GetUpperBound(0)
-            Dim delta As Double = 0
-            Dim deltasum As Double = 0
+            Dim soldsum As Double = 0
+            Dim boughtsum As Double = 0
             If (simcal.m_simcal(c).holiday = False And Weekday(simcal.m_simcal(c).transactiondate, vbMonday) <= 5) Then
                 'save day volumes for each station(contract line and curve day) to m_volumesummary 
                 For a = 1 To 1 * CurveRowCount
@@ -307,20 +304,17 @@ Partial Public Class Storage
                         .font.bold = False
                         .NumberFormat = "#,##0.0###"
                     End With
-                    ttype = bought.GetType
-
-                    ' bought and sold are Objects, so CDbl is needed before summing. deltasum
-                    ' collects the buys and delta collects the sells.
-                    deltasum += CDbl(bought)
-                    delta += CDbl(sold)
+                    ' bought and sold are Objects, so CDbl is needed before summing.
+                    boughtsum += CDbl(bought)
+                    soldsum += CDbl(sold)
 
                 Next
                 With model.worksheets("Delta Summary").cells(r + 2, 2)
                     ' The ratio is the size of the buy total over the sell total, and its sign
                     ' follows the sell total. Example: buys -300 and sells 150 give 2. With no
                     ' sells it writes 0 instead of dividing by zero.
-                    If Not (delta = 0) Then
-                        .value = Abs(deltasum) / delta
+                    If Not (soldsum = 0) Then
+                        .value = Abs(boughtsum) / soldsum
                     Else
                         .value = CDbl(0)
                     End If
@@ -332,7 +326,7 @@ Partial Public Class Storage
                 With model.worksheets("Delta Summary").cells(r + 2, 3)
                     ' This is the net of both sides, so buys and sells offset. Example: -300 +
                     ' 150 = -150, over MSQ 100 and deltastep 1, gives -1.5.
-                    .value = (delta + deltasum) / storage_static.MSQ / deltastep
+                    .value = (soldsum + boughtsum) / storage_static.MSQ / deltastep
                     .font.name = "Arial"
                     .font.size = 10
                     .font.bold = False
@@ -341,16 +335,11 @@ Partial Public Class Storage
                 tr += 2
                 r += 1
             End If
-        deltahead:
-            tdate = #7/1/2005#
         Next
         ' Shrinking the array drops all daily volumes, so nothing that reads it after this
         ' call sees them.
         ReDim m_volumesummary(0)
     End Sub
-
-#End Region
-#Region "Daily"
 
 #End Region
 #End Region
