@@ -1,9 +1,5 @@
 Partial Public Class Storage
 
-#Region "Fields"
-
-#End Region
-
 #Region "Structures"
 
     ''' <summary>
@@ -434,7 +430,7 @@ Partial Public Class Storage
                 ' The leading apostrophe makes Excel store the symbol as text when the result
                 ' is written to a cell. This path returns a String while every other path
                 ' returns a number, so callers must not assume a Double.
-                Return "'" & numberformat.NegativeInfinitySymbol.Substring(0)
+                Return "'" & numberformat.NegativeInfinitySymbol
 
             ElseIf Double.IsPositiveInfinity(value2) Then
 
@@ -452,7 +448,7 @@ Partial Public Class Storage
 
             If Double.IsPositiveInfinity(value2) Then
 
-                Return "'" & numberformat.PositiveInfinitySymbol.Substring(0)
+                Return "'" & numberformat.PositiveInfinitySymbol
 
             ElseIf Double.IsNegativeInfinity(value2) Then
 
@@ -533,8 +529,6 @@ Partial Public Class Storage
         Select Case LCase(membertype)
 
             Case "dailyvolumes"
-                Dim s_obj As Object
-
                 If start Then
                     logmessage = logmessage & ",GIG,GIGEOM,Delivered,GAD,GADNEXT,GADDAILY"
                     obj.writelog(logmessage, System.Diagnostics.EventLogEntryType.Information)
@@ -543,28 +537,22 @@ Partial Public Class Storage
 
                 ' member is read late-bound, so it must expose fields named gig, gigeom,
                 ' delivered, gad, gadnext and gaddaily.
-                s_obj = member
                 ' Each row starts with a comma to line up with the header's leading empty
                 ' column. The Index column holds the date d.
-                logmessage = "," & traj.ToString & "," & d.ToShortDateString & "," & s_obj.gig.ToString & "," & s_obj.gigeom.ToString & "," & s_obj.delivered.ToString & "," & s_obj.gad.ToString & "," & s_obj.gadnext.ToString & "," & s_obj.gaddaily.ToString
+                logmessage = "," & traj.ToString & "," & d.ToShortDateString & "," & member.gig.ToString & "," & member.gigeom.ToString & "," & member.delivered.ToString & "," & member.gad.ToString & "," & member.gadnext.ToString & "," & member.gaddaily.ToString
                 obj.writelog(logmessage, Diagnostics.EventLogEntryType.Information)
-                s_obj = Nothing
 
 
             Case "value"
-                Dim s_value As Object
-
                 If start Then
                     logmessage = logmessage & ",marginalProfit, marginalRevenue, MarginalExpenses, Costs"
                     obj.writelog(logmessage, System.Diagnostics.EventLogEntryType.Information)
                 End If
 
-                s_value = member
                 ' Late-bound member names are matched without regard to case, so
                 ' MarginalExpenses reads the marginalExpenses field.
-                logmessage = "," & traj.ToString & "," & d.ToShortDateString & "," & s_value.marginalProfit.ToString & "," & s_value.marginalRevenue.ToString & "," & s_value.MarginalExpenses.ToString & "," & s_value.Costs.ToString
+                logmessage = "," & traj.ToString & "," & d.ToShortDateString & "," & member.marginalProfit.ToString & "," & member.marginalRevenue.ToString & "," & member.MarginalExpenses.ToString & "," & member.Costs.ToString
                 obj.writelog(logmessage, System.Diagnostics.EventLogEntryType.Information)
-                s_value = Nothing
 
         End Select
     End Sub
