@@ -16,7 +16,7 @@ Public Class CurveClass
     ''' <summary>
     ''' A single day counter is shared by every instance.
     ''' </summary>
-    Public Shared ReadOnly o_galtafen As New Actual365
+    Public Shared ReadOnly daycounter As New Actual365
 
     Public Structure CurveIDStruct
         Public Spot As String
@@ -227,7 +227,7 @@ Public Class CurveClass
                 ' must test for it.
                 marketcurve.curves.Forward(x1) = -1
             End If
-            marketcurve.curves.maturity(x1) = o_galtafen.YearFraction(marketcurve.transactiondate, marketcurve.curves.ContractDate(x1))
+            marketcurve.curves.maturity(x1) = daycounter.YearFraction(marketcurve.transactiondate, marketcurve.curves.ContractDate(x1))
             ' This is a continuously compounded discount factor. For example, a rate of 0.05 over
             ' a maturity of 0.5 gives exp(-0.025), about 0.9753.
             marketcurve.curves.discountfactor(x1) = Math.Exp(-marketcurve.curves.Interest(x1) * marketcurve.curves.maturity(x1))
@@ -272,7 +272,6 @@ Public Class CurveClass
     Private Sub readXcelHolidays(ByRef model As Object, ByVal datatype As String)
         Dim x1, y1 As Integer
         x1 = 1
-        Dim datakind As String
         With model.worksheets("Expirations and Holidays")
 
 
@@ -284,8 +283,7 @@ Public Class CurveClass
             y1 = 2
             Do Until IsNothing(.cells(y1, x1).value)
 
-                datakind = LCase(datatype)
-                Select Case datakind
+                Select Case LCase(datatype)
 
                     Case "holidays"
                         ' Index 0 stays empty here as well; the first holiday is at index 1.
