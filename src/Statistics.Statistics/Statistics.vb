@@ -94,9 +94,7 @@ Public Class Statistics
         End If
     End Function
     Public Function Normal_Prob(z As Double) As Double
-        Dim var As Double
-        var = Math.Exp(-(Math.Pow(z, 2) / 2)) / Math.Sqrt(2 * Math.PI)
-        Return var
+        Return Math.Exp(-(Math.Pow(z, 2) / 2)) / Math.Sqrt(2 * Math.PI)
     End Function
     Public Function CumNorm(z As Double) As Double
         Dim poly As Double
@@ -119,9 +117,9 @@ Public Class Statistics
         ' Approximation of cumulative normal distribution
         Dim output As Double
         Dim nx As Long
-        Dim pdf As Double
+        Dim root2 As Double
         Dim w As Double
-        pdf = 1.41421356237309
+        root2 = 1.41421356237309
         ' Beyond +/-7 the result is clamped to 1 or 0.
         If z > 7 Then
             output = 1
@@ -130,7 +128,7 @@ Public Class Statistics
         Else
             For nx = 0 To 12
                 w = nx + 0.5
-                output += 1 / w * Math.Exp(-w * w / 9) * Math.Sin(pdf / 3 * w * z)
+                output += 1 / w * Math.Exp(-w * w / 9) * Math.Sin(root2 / 3 * w * z)
             Next
             ' The Fourier sum is pi * (N(z) - 1/2).
             output = 0.5 + output / Math.PI
